@@ -1,0 +1,239 @@
+/* Stand-in for FTDI's D2XX driver (libftd2xx.so) with simulated FT245R boards, written from the
+ * calls that FT245RLRelayControl makes; it is not FTDI's driver. The plugged-in boards are the
+ * comma-separated serial numbers in FT245R_BOARDS, read again whenever the driver lists or opens.
+ * Each call that changes a board adds a line to the file named by FT245R_TRACE (standard error
+ * when it is unset), the board's serial first. Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <stdarg.h>
+#include <stdint.h>
+
+#define FT_OK 0
+#define FT_INVALID_HANDLE 1
+#define FT_DEVICE_NOT_FOUND 2
+#define FT_DEVICE_NOT_OPENED 3
+#define FT_LIST_NUMBER_ONLY 0x80000000u
+#define FT_OPEN_BY_SERIAL_NUMBER 1
+#define FT_OPEN_BY_DESCRIPTION 2
+#define DESCRIPTION "FT245R USB FIFO"
+#define MAX_BOARDS 64
+
+typedef unsigned int DWORD;
+typedef unsigned char UCHAR;
+
+/* Every board seen since the process started keeps its slot, so a handle (slot + 1) never names
+ * another board. Unplugging closes a board; plugging it in again starts it afresh. */
+struct board {
+    char serial[16];
+    int plugged, listed, position, open;
+    DWORD baud;
+    UCHAR bits, stop, parity, mask, mode, pins;
+    unsigned short flow;
+    int rts, dtr;
+};
+
+static struct board boards[MAX_BOARDS];
+static int known;
+
+static void trace(const struct board *b, const char *format, ...)
+{
+    const char *name = getenv("FT245R_TRACE");
+    FILE *out = name ? fopen(name, "a") : stderr;
+    va_list args;
+    if (!out)
+        return;
+    fprintf(out, "%s ", b->serial);
+    va_start(args, format);
+    vfprintf(out, format, args);
+    va_end(args);
+    fputc('\n', out);
+    if (out != stderr)
+        fclose(out);
+}
+
+static int plug_in(void)
+{
+    const char *list = getenv("FT245R_BOARDS");
+    char serial[16];
+    int count = 0, i;
+    for (i = 0; i < known; i++)
+        boards[i].listed = 0;
+    while (list && *list) {
+        size_t length = strcspn(list, ",");
+        snprintf(serial, sizeof serial, "%.*s", (int)length, list);
+        list += length + (list[length] == ',');
+        if (!*serial)
+            continue;
+        for (i = 0; i < known && strcmp(boards[i].serial, serial) != 0; i++)
+            ;
+        if (i == known) {
+            if (known == MAX_BOARDS)
+                break;
+            known++;
+        }
+        if (!boards[i].plugged) {
+            memset(&boards[i], 0, sizeof boards[i]);
+            strcpy(boards[i].serial, serial);
+        }
+        boards[i].plugged = boards[i].listed = 1;
+        boards[i].position = count++;
+    }
+    for (i = 0; i < known; i++)
+        if (!boards[i].listed)
+            boards[i].plugged = boards[i].open = 0;
+    return count;
+}
+
+static struct board *opened(void *handle)
+{
+    uintptr_t slot = (uintptr_t)handle;
+    if (slot < 1 || slot > (uintptr_t)known || !boards[slot - 1].open)
+        return NULL;
+    return &boards[slot - 1];
+}
+
+DWORD FT_ListDevices(void *arg1, void *arg2, DWORD flags)
+{
+    int count = plug_in(), i;
+    DWORD index = (DWORD)(uintptr_t)arg1;
+    if (flags & FT_LIST_NUMBER_ONLY) {
+        *(DWORD *)arg1 = count;
+        return FT_OK;
+    }
+    for (i = 0; i < known; i++)
+        if (boards[i].plugged && boards[i].position == (int)index) {
+            strcpy(arg2, (flags & 3) == FT_OPEN_BY_SERIAL_NUMBER ? boards[i].serial : DESCRIPTION);
+            return FT_OK;
+        }
+    return FT_DEVICE_NOT_FOUND;
+}
+
+DWORD FT_OpenEx(void *arg1, DWORD flags, void **handle)
+{
+    int found = 0, i;
+    plug_in();
+    if (flags != FT_OPEN_BY_DESCRIPTION || strcmp(arg1, DESCRIPTION) != 0)
+        return FT_DEVICE_NOT_FOUND;
+    for (i = 0; i < known; i++) {
+        if (!boards[i].plugged)
+            continue;
+        found = 1;
+        if (!boards[i].open) {
+            boards[i].open = 1;
+            *handle = (void *)(uintptr_t)(i + 1);
+            trace(&boards[i], "open");
+            return FT_OK;
+        }
+    }
+    return found ? FT_DEVICE_NOT_OPENED : FT_DEVICE_NOT_FOUND;
+}
+
+DWORD FT_ResetDevice(void *handle)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    trace(b, "reset");
+    return FT_OK;
+}
+
+DWORD FT_Purge(void *handle, DWORD mask)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    trace(b, "purge %u", mask);
+    return FT_OK;
+}
+
+DWORD FT_SetBaudRate(void *handle, DWORD baud)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->baud = baud;
+    trace(b, "baud %u", baud);
+    return FT_OK;
+}
+
+DWORD FT_SetDataCharacteristics(void *handle, UCHAR bits, UCHAR stop, UCHAR parity)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->bits = bits;
+    b->stop = stop;
+    b->parity = parity;
+    trace(b, "data %u stop %u parity %u", bits, stop, parity);
+    return FT_OK;
+}
+
+DWORD FT_SetFlowControl(void *handle, unsigned short flow, UCHAR xon, UCHAR xoff)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->flow = flow;
+    trace(b, "flow %u", flow);
+    return FT_OK;
+}
+
+DWORD FT_SetRts(void *handle)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->rts = 1;
+    trace(b, "rts");
+    return FT_OK;
+}
+
+DWORD FT_SetDtr(void *handle)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->dtr = 1;
+    trace(b, "dtr");
+    return FT_OK;
+}
+
+DWORD FT_SetBitMode(void *handle, UCHAR mask, UCHAR mode)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->mask = mask;
+    b->mode = mode;
+    trace(b, "bitmode %u %u", mask, mode);
+    return FT_OK;
+}
+
+/* Nothing waits to be read. */
+DWORD FT_Read(void *handle, void *buffer, DWORD wanted, DWORD *got)
+{
+    if (!opened(handle))
+        return FT_INVALID_HANDLE;
+    *got = 0;
+    return FT_OK;
+}
+
+/* In bit-bang mode (1 asynchronous, 4 synchronous) the output pins take the last byte written. */
+DWORD FT_Write(void *handle, void *buffer, DWORD length, DWORD *written)
+{
+    struct board *b = opened(handle);
+    char pins[9];
+    int i;
+    if (!b)
+        return FT_INVALID_HANDLE;
+    if ((b->mode == 1 || b->mode == 4) && length > 0) {
+        b->pins = (b->pins & ~b->mask) | (((UCHAR *)buffer)[length - 1] & b->mask);
+        for (i = 0; i < 8; i++)
+            pins[i] = (b->pins >> (7 - i)) & 1 ? '1' : '0';
+        pins[8] = 0;
+        trace(b, "pins %s", pins);
+    }
+    *written = length;
+    return FT_OK;
+}
