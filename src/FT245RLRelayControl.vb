@@ -14,6 +14,7 @@ Public Class FT245RLRelayControl
         Dim devHandle As Integer
         Dim bytesRead As Integer
         Dim serialNumber As String
+        Dim closeOnFailure As Boolean
         Try
             Dim RxBuffer As String
             Dim bytesWriten As Byte()
@@ -52,6 +53,7 @@ Public Class FT245RLRelayControl
                 MsgBox("Failed to open device.")
                 Return 0
             End If
+            closeOnFailure = True
 
             '*** Device is Open Now ***************************************************************
             'Reset 
@@ -87,17 +89,21 @@ Public Class FT245RLRelayControl
 
             If FT_Status <> FT_OK Then Return 0
             ' Mode 4 is synchronous bit-bang in D2XX. This call comes after the reset, purge and
-            ' line setup, and its result is not checked, so ConnectDevice returns 1 whatever it
-            ' reports.
+            ' line setup.
             BitBangData = 4
             ' A mask of 255 makes all eight data pins outputs. Writes to OnByte need this to reach
             ' the relays.
             BitStates = CByte(255)
-            FT_SetBitMode(FT_Handle, BitStates, BitBangData)
+            FT_Status = FT_SetBitMode(FT_Handle, BitStates, BitBangData)
+            If FT_Status <> FT_OK Then Return 0
 
+            closeOnFailure = False
             Return 1
         Catch ex As Exception
             Return 0
+        Finally
+            ' A step that fails after the open closes the device again, so a later call can open it.
+            If closeOnFailure Then FT_Close(FT_Handle)
         End Try
     End Function
 

@@ -25,6 +25,7 @@ Module FTD2XX
     ' FT_ListDevices with FT_LIST_BY_INDEX: the text comes back in Buffer, ended with Chr(0).
     Public Declare Function FT_GetDeviceString Lib "ftd2xx" Alias "FT_ListDevices" (ByVal Index As Integer, ByVal Buffer As String, ByVal Flags As Integer) As Integer
     Public Declare Function FT_OpenByDescription Lib "ftd2xx" Alias "FT_OpenEx" (ByVal Description As String, ByVal Flags As Integer, ByRef Handle As IntPtr) As Integer
+    Public Declare Function FT_Close Lib "ftd2xx" (ByVal Handle As IntPtr) As Integer
     Public Declare Function FT_ResetDevice Lib "ftd2xx" (ByVal Handle As IntPtr) As Integer
     Public Declare Function FT_Purge Lib "ftd2xx" (ByVal Handle As IntPtr, ByVal Mask As Integer) As Integer
     Public Declare Function FT_SetBaudRate Lib "ftd2xx" (ByVal Handle As IntPtr, ByVal BaudRate As Integer) As Integer

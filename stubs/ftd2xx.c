@@ -2,7 +2,8 @@
  * calls that FT245RLRelayControl makes; it is not FTDI's driver. The plugged-in boards are the
  * comma-separated serial numbers in FT245R_BOARDS, read again whenever the driver lists or opens.
  * Each call that changes a board adds a line to the file named by FT245R_TRACE (standard error
- * when it is unset), the board's serial first. Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
+ * when it is unset), the board's serial first. FT245R_FAIL names a call, such as FT_SetBaudRate,
+ * that the open boards answer with FT_IO_ERROR, as a board that rejects it would. Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -13,6 +14,7 @@
 #define FT_INVALID_HANDLE 1
 #define FT_DEVICE_NOT_FOUND 2
 #define FT_DEVICE_NOT_OPENED 3
+#define FT_IO_ERROR 4
 #define FT_LIST_NUMBER_ONLY 0x80000000u
 #define FT_OPEN_BY_SERIAL_NUMBER 1
 #define FT_OPEN_BY_DESCRIPTION 2
@@ -93,6 +95,12 @@ static struct board *opened(void *handle)
     return &boards[slot - 1];
 }
 
+static int fails(const char *call)
+{
+    const char *name = getenv("FT245R_FAIL");
+    return name && strcmp(name, call) == 0;
+}
+
 DWORD FT_ListDevices(void *arg1, void *arg2, DWORD flags)
 {
     int count = plug_in(), i;
@@ -129,11 +137,23 @@ DWORD FT_OpenEx(void *arg1, DWORD flags, void **handle)
     return found ? FT_DEVICE_NOT_OPENED : FT_DEVICE_NOT_FOUND;
 }
 
+DWORD FT_Close(void *handle)
+{
+    struct board *b = opened(handle);
+    if (!b)
+        return FT_INVALID_HANDLE;
+    b->open = 0;
+    trace(b, "close");
+    return FT_OK;
+}
+
 DWORD FT_ResetDevice(void *handle)
 {
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     trace(b, "reset");
     return FT_OK;
 }
@@ -143,6 +163,8 @@ DWORD FT_Purge(void *handle, DWORD mask)
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     trace(b, "purge %u", mask);
     return FT_OK;
 }
@@ -152,6 +174,8 @@ DWORD FT_SetBaudRate(void *handle, DWORD baud)
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->baud = baud;
     trace(b, "baud %u", baud);
     return FT_OK;
@@ -162,6 +186,8 @@ DWORD FT_SetDataCharacteristics(void *handle, UCHAR bits, UCHAR stop, UCHAR pari
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->bits = bits;
     b->stop = stop;
     b->parity = parity;
@@ -174,6 +200,8 @@ DWORD FT_SetFlowControl(void *handle, unsigned short flow, UCHAR xon, UCHAR xoff
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->flow = flow;
     trace(b, "flow %u", flow);
     return FT_OK;
@@ -184,6 +212,8 @@ DWORD FT_SetRts(void *handle)
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->rts = 1;
     trace(b, "rts");
     return FT_OK;
@@ -194,6 +224,8 @@ DWORD FT_SetDtr(void *handle)
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->dtr = 1;
     trace(b, "dtr");
     return FT_OK;
@@ -204,6 +236,8 @@ DWORD FT_SetBitMode(void *handle, UCHAR mask, UCHAR mode)
     struct board *b = opened(handle);
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     b->mask = mask;
     b->mode = mode;
     trace(b, "bitmode %u %u", mask, mode);
@@ -215,6 +249,8 @@ DWORD FT_Read(void *handle, void *buffer, DWORD wanted, DWORD *got)
 {
     if (!opened(handle))
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     *got = 0;
     return FT_OK;
 }
@@ -227,6 +263,8 @@ DWORD FT_Write(void *handle, void *buffer, DWORD length, DWORD *written)
     int i;
     if (!b)
         return FT_INVALID_HANDLE;
+    if (fails(__func__))
+        return FT_IO_ERROR;
     if ((b->mode == 1 || b->mode == 4) && length > 0) {
         b->pins = (b->pins & ~b->mask) | (((UCHAR *)buffer)[length - 1] & b->mask);
         for (i = 0; i < 8; i++)

@@ -1,5 +1,5 @@
 ' Runs the library against the stand-in driver in stubs/. Each test plugs in boards of its own,
-' since nothing closes a board and FT_Handle is shared for the whole process.
+' since a connected board stays open and FT_Handle is shared for the whole process.
 Public Class FT245RLRelayControlTests
     Private ReadOnly TraceFile As String = Path.GetTempFileName()
 
@@ -53,6 +53,12 @@ Public Class FT245RLRelayControlTests
         ' The "Failed to open device." branch: with no display, MsgBox throws and the Catch returns 0.
         Assert.Equal(0, New FT245RLRelayControl().ConnectDevice())
         Assert.Empty(Traced())
+        ' A step after the open fails: the board is closed again, so the next connect opens it.
+        Plug("K3")
+        Environment.SetEnvironmentVariable("FT245R_FAIL", "FT_SetBaudRate")
+        Assert.Equal(0, New FT245RLRelayControl().ConnectDevice())
+        Environment.SetEnvironmentVariable("FT245R_FAIL", Nothing)
+        Assert.Equal(1, New FT245RLRelayControl().ConnectDevice())
     End Sub
 
     <Fact>
