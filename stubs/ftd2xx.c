@@ -3,7 +3,8 @@
  * comma-separated serial numbers in FT245R_BOARDS, read again whenever the driver lists or opens.
  * Each call that changes a board adds a line to the file named by FT245R_TRACE (standard error
  * when it is unset), the board's serial first. FT245R_FAIL names a call, such as FT_SetBaudRate,
- * that the open boards answer with FT_IO_ERROR, as a board that rejects it would. Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
+ * that the open boards answer with FT_IO_ERROR, as a board that rejects it would.
+ * Build: gcc -shared -fPIC -o libftd2xx.so ftd2xx.c */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -87,18 +88,18 @@ static int plug_in(void)
     return count;
 }
 
-static struct board *opened(void *handle)
+/* Finds the open board behind a handle for a call: FT_OK, FT_INVALID_HANDLE, or FT_IO_ERROR when
+ * FT245R_FAIL names the call. */
+static DWORD opened(void *handle, const char *call, struct board **b)
 {
     uintptr_t slot = (uintptr_t)handle;
+    const char *failing = getenv("FT245R_FAIL");
     if (slot < 1 || slot > (uintptr_t)known || !boards[slot - 1].open)
-        return NULL;
-    return &boards[slot - 1];
-}
-
-static int fails(const char *call)
-{
-    const char *name = getenv("FT245R_FAIL");
-    return name && strcmp(name, call) == 0;
+        return FT_INVALID_HANDLE;
+    if (failing && strcmp(failing, call) == 0)
+        return FT_IO_ERROR;
+    *b = &boards[slot - 1];
+    return FT_OK;
 }
 
 DWORD FT_ListDevices(void *arg1, void *arg2, DWORD flags)
@@ -139,9 +140,10 @@ DWORD FT_OpenEx(void *arg1, DWORD flags, void **handle)
 
 DWORD FT_Close(void *handle)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->open = 0;
     trace(b, "close");
     return FT_OK;
@@ -149,33 +151,30 @@ DWORD FT_Close(void *handle)
 
 DWORD FT_ResetDevice(void *handle)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     trace(b, "reset");
     return FT_OK;
 }
 
 DWORD FT_Purge(void *handle, DWORD mask)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     trace(b, "purge %u", mask);
     return FT_OK;
 }
 
 DWORD FT_SetBaudRate(void *handle, DWORD baud)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->baud = baud;
     trace(b, "baud %u", baud);
     return FT_OK;
@@ -183,11 +182,10 @@ DWORD FT_SetBaudRate(void *handle, DWORD baud)
 
 DWORD FT_SetDataCharacteristics(void *handle, UCHAR bits, UCHAR stop, UCHAR parity)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->bits = bits;
     b->stop = stop;
     b->parity = parity;
@@ -197,11 +195,10 @@ DWORD FT_SetDataCharacteristics(void *handle, UCHAR bits, UCHAR stop, UCHAR pari
 
 DWORD FT_SetFlowControl(void *handle, unsigned short flow, UCHAR xon, UCHAR xoff)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->flow = flow;
     trace(b, "flow %u", flow);
     return FT_OK;
@@ -209,11 +206,10 @@ DWORD FT_SetFlowControl(void *handle, unsigned short flow, UCHAR xon, UCHAR xoff
 
 DWORD FT_SetRts(void *handle)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->rts = 1;
     trace(b, "rts");
     return FT_OK;
@@ -221,11 +217,10 @@ DWORD FT_SetRts(void *handle)
 
 DWORD FT_SetDtr(void *handle)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->dtr = 1;
     trace(b, "dtr");
     return FT_OK;
@@ -233,11 +228,10 @@ DWORD FT_SetDtr(void *handle)
 
 DWORD FT_SetBitMode(void *handle, UCHAR mask, UCHAR mode)
 {
-    struct board *b = opened(handle);
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status != FT_OK)
+        return status;
     b->mask = mask;
     b->mode = mode;
     trace(b, "bitmode %u %u", mask, mode);
@@ -247,24 +241,22 @@ DWORD FT_SetBitMode(void *handle, UCHAR mask, UCHAR mode)
 /* Nothing waits to be read. */
 DWORD FT_Read(void *handle, void *buffer, DWORD wanted, DWORD *got)
 {
-    if (!opened(handle))
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
-    *got = 0;
-    return FT_OK;
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
+    if (status == FT_OK)
+        *got = 0;
+    return status;
 }
 
 /* In bit-bang mode (1 asynchronous, 4 synchronous) the output pins take the last byte written. */
 DWORD FT_Write(void *handle, void *buffer, DWORD length, DWORD *written)
 {
-    struct board *b = opened(handle);
+    struct board *b;
+    DWORD status = opened(handle, __func__, &b);
     char pins[9];
     int i;
-    if (!b)
-        return FT_INVALID_HANDLE;
-    if (fails(__func__))
-        return FT_IO_ERROR;
+    if (status != FT_OK)
+        return status;
     if ((b->mode == 1 || b->mode == 4) && length > 0) {
         b->pins = (b->pins & ~b->mask) | (((UCHAR *)buffer)[length - 1] & b->mask);
         for (i = 0; i < 8; i++)
