@@ -17,9 +17,6 @@ Public Class FT245RLRelayControl
         Dim closeOnFailure As Boolean
         Try
             Dim RxBuffer As String
-            Dim bytesWriten As Byte()
-            bytesWriten = New Byte(0) {}
-            bytesWriten(0) = CByte(255)
             Dim BitBangData As Byte
             Dim BitStates As Byte
             Dim sNumString As String = Chr(0)
@@ -93,7 +90,7 @@ Public Class FT245RLRelayControl
             BitBangData = 4
             ' A mask of 255 makes all eight data pins outputs. Writes to OnByte need this to reach
             ' the relays.
-            BitStates = CByte(255)
+            BitStates = 255
             FT_Status = FT_SetBitMode(FT_Handle, BitStates, BitBangData)
             If FT_Status <> FT_OK Then Return 0
 
