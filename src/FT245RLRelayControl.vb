@@ -10,25 +10,25 @@ Public Class FT245RLRelayControl
     ''' Returns 0 on any failed step or exception.
     ''' </summary>
     Public Function ConnectDevice() As Integer
-        Dim i As Integer
-        Dim devHandle As Integer
+        Dim deviceCount As Integer
+        Dim deviceIndex As Integer
         Dim bytesRead As Integer
         Dim serialNumber As String
         Dim closeOnFailure As Boolean
         Try
             Dim RxBuffer As String
-            Dim BitBangData As Byte
+            Dim BitBangMode As Byte
             Dim BitStates As Byte
             Dim sNumString As String = Chr(0)
             'To check  the number of devices connected
-            FT_Status = FT_GetNumberOfDevices(i, sNumString, &H80000000)
+            FT_Status = FT_GetNumberOfDevices(deviceCount, sNumString, &H80000000)
             If FT_Status <> FT_OK Then Return 0
 
             'Get the serial number of the first device
             serialNumber = Space(16)
-            ' devHandle is never assigned, so it is 0. That is the index of the first device, as
+            ' deviceIndex is never assigned, so it is 0. That is the index of the first device, as
             ' the comment above says.
-            FT_Status = FT_GetDeviceString(devHandle, serialNumber, &H40000001)
+            FT_Status = FT_GetDeviceString(deviceIndex, serialNumber, &H40000001)
             If FT_Status <> FT_OK Then Return 0
 
             ' The driver fills the Space buffer and ends the text with Chr(0). Example: "ABC" then
@@ -38,7 +38,7 @@ Public Class FT245RLRelayControl
             'Get the description of the first device
             Dim Description As String
             Description = Space(64)
-            FT_Status = FT_GetDeviceString(devHandle, Description, &H40000002)
+            FT_Status = FT_GetDeviceString(deviceIndex, Description, &H40000002)
             If FT_Status <> FT_OK Then Return 0
             FT_Description = Left(Description, InStr(1, Description, Chr(0), CompareMethod.Binary) - 1)
 
@@ -87,11 +87,11 @@ Public Class FT245RLRelayControl
             If FT_Status <> FT_OK Then Return 0
             ' Mode 4 is synchronous bit-bang in D2XX. This call comes after the reset, purge and
             ' line setup.
-            BitBangData = 4
+            BitBangMode = 4
             ' A mask of 255 makes all eight data pins outputs. Writes to OnByte need this to reach
             ' the relays.
             BitStates = 255
-            FT_Status = FT_SetBitMode(FT_Handle, BitStates, BitBangData)
+            FT_Status = FT_SetBitMode(FT_Handle, BitStates, BitBangMode)
             If FT_Status <> FT_OK Then Return 0
 
             closeOnFailure = False
@@ -105,10 +105,10 @@ Public Class FT245RLRelayControl
     End Function
 
     Public Function GetDeviceSerialNo() As String
-        Dim Dev As Integer
+        Dim deviceIndex As Integer
         Dim Serial As String
         Serial = Space(16)
-        FT_Status = FT_GetDeviceString(Dev, Serial, &H40000001)
+        FT_Status = FT_GetDeviceString(deviceIndex, Serial, &H40000001)
         ' The return type is String, so this 0 becomes the text "0", not an empty string.
         If FT_Status <> FT_OK Then Return 0
         ' This function has no Try, so the exception thrown by Left when no Chr(0) is present
@@ -118,15 +118,15 @@ Public Class FT245RLRelayControl
     End Function
 
     Public Function GetNoOfDeviceConnected() As Integer
-        Dim i As Integer
+        Dim deviceCount As Integer
         Dim sNumString As String = Chr(0)
         Try
             'To check  the number of devices connected
-            FT_Status = FT_GetNumberOfDevices(i, sNumString, &H80000000)
+            FT_Status = FT_GetNumberOfDevices(deviceCount, sNumString, &H80000000)
             If FT_Status <> FT_OK Then Return 0
             ' A failed count returns 0, the same value as "no devices", so callers cannot tell the
             ' two apart.
-            GetNoOfDeviceConnected = i
+            GetNoOfDeviceConnected = deviceCount
         Catch ex As Exception
             Return 0
         End Try
