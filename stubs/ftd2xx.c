@@ -30,29 +30,31 @@ typedef unsigned char UCHAR;
 struct board {
     char serial[16];
     int plugged, listed, position, open;
-    DWORD baud;
-    UCHAR bits, stop, parity, mask, mode, pins;
-    unsigned short flow;
-    int rts, dtr;
+    UCHAR mask, mode, pins;
 };
 
 static struct board boards[MAX_BOARDS];
 static int known;
 
-static void trace(const struct board *b, const char *format, ...)
+static void vtrace(const struct board *b, const char *format, va_list args)
 {
     const char *name = getenv("FT245R_TRACE");
     FILE *out = name ? fopen(name, "a") : stderr;
-    va_list args;
     if (!out)
         return;
     fprintf(out, "%s ", b->serial);
-    va_start(args, format);
     vfprintf(out, format, args);
-    va_end(args);
     fputc('\n', out);
     if (out != stderr)
         fclose(out);
+}
+
+static void trace(const struct board *b, const char *format, ...)
+{
+    va_list args;
+    va_start(args, format);
+    vtrace(b, format, args);
+    va_end(args);
 }
 
 static int plug_in(void)
@@ -99,6 +101,20 @@ static DWORD opened(void *handle, const char *call, struct board **b)
     if (failing && strcmp(failing, call) == 0)
         return FT_IO_ERROR;
     *b = &boards[slot - 1];
+    return FT_OK;
+}
+
+/* For a call that only reports what it was given: checks the handle, then traces. */
+static DWORD report(void *handle, const char *call, const char *format, ...)
+{
+    struct board *b;
+    DWORD status = opened(handle, call, &b);
+    va_list args;
+    if (status != FT_OK)
+        return status;
+    va_start(args, format);
+    vtrace(b, format, args);
+    va_end(args);
     return FT_OK;
 }
 
@@ -151,79 +167,37 @@ DWORD FT_Close(void *handle)
 
 DWORD FT_ResetDevice(void *handle)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    trace(b, "reset");
-    return FT_OK;
+    return report(handle, __func__, "reset");
 }
 
 DWORD FT_Purge(void *handle, DWORD mask)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    trace(b, "purge %u", mask);
-    return FT_OK;
+    return report(handle, __func__, "purge %u", mask);
 }
 
 DWORD FT_SetBaudRate(void *handle, DWORD baud)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    b->baud = baud;
-    trace(b, "baud %u", baud);
-    return FT_OK;
+    return report(handle, __func__, "baud %u", baud);
 }
 
 DWORD FT_SetDataCharacteristics(void *handle, UCHAR bits, UCHAR stop, UCHAR parity)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    b->bits = bits;
-    b->stop = stop;
-    b->parity = parity;
-    trace(b, "data %u stop %u parity %u", bits, stop, parity);
-    return FT_OK;
+    return report(handle, __func__, "data %u stop %u parity %u", bits, stop, parity);
 }
 
 DWORD FT_SetFlowControl(void *handle, unsigned short flow, UCHAR xon, UCHAR xoff)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    b->flow = flow;
-    trace(b, "flow %u", flow);
-    return FT_OK;
+    return report(handle, __func__, "flow %u", flow);
 }
 
 DWORD FT_SetRts(void *handle)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    b->rts = 1;
-    trace(b, "rts");
-    return FT_OK;
+    return report(handle, __func__, "rts");
 }
 
 DWORD FT_SetDtr(void *handle)
 {
-    struct board *b;
-    DWORD status = opened(handle, __func__, &b);
-    if (status != FT_OK)
-        return status;
-    b->dtr = 1;
-    trace(b, "dtr");
-    return FT_OK;
+    return report(handle, __func__, "dtr");
 }
 
 DWORD FT_SetBitMode(void *handle, UCHAR mask, UCHAR mode)
